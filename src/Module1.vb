@@ -92,7 +92,8 @@ Module Module1
             End Try
 
         Catch ex As Exception
-            My.Computer.FileSystem.WriteAllText(errormessage, Now & " M2T.exe An error occured: " & ex.Message, True)
+            ' With no arguments there is no .bin name, hence no .err file to write to.
+            If Len(errormessage) > 0 Then My.Computer.FileSystem.WriteAllText(errormessage, Now & " M2T.exe An error occured: " & ex.Message, True)
             Return -1
         End Try
 
@@ -386,6 +387,7 @@ Module Module1
             pest_flux_drain = singlevar(2)
         Next i
         FileClose(file_out)
+        FileClose(file_bin)
 
 
     End Sub
