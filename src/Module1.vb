@@ -396,8 +396,8 @@ Module Module1
     ''' juldate is a time in minutes. The ByRef parts are filled as well as the returned string.
     ''' </summary>
     Private Function ConvertJulianDate(ByVal juldate As Integer, Optional ByRef theYear As String = "",
-    Optional ByRef month_Renamed As String = "", Optional ByRef day_Renamed As String = "",
-    Optional ByRef Hour_Renamed As String = "", Optional ByRef Minute_Renamed As String = "",
+    Optional ByRef theMonth As String = "", Optional ByRef theDay As String = "",
+    Optional ByRef theHour As String = "", Optional ByRef theMinute As String = "",
     Optional ByRef DateFormat As Short = 0) As String
 
         Dim jm1 As String, dm1 As String, wh_jm1 As String
@@ -487,10 +487,10 @@ Module Module1
         End If
 
         If Not IsNothing(theYear) Then theYear = CStr(YY)
-        If Not IsNothing(month_Renamed) Then month_Renamed = jm1
-        If Not IsNothing(day_Renamed) Then day_Renamed = wh_jm1
-        If Not IsNothing(Hour_Renamed) Then Hour_Renamed = s
-        If Not IsNothing(Minute_Renamed) Then Minute_Renamed = dm1
+        If Not IsNothing(theMonth) Then theMonth = jm1
+        If Not IsNothing(theDay) Then theDay = wh_jm1
+        If Not IsNothing(theHour) Then theHour = s
+        If Not IsNothing(theMinute) Then theMinute = dm1
 
         Select Case DateFormat
             Case 0
