@@ -118,7 +118,7 @@ Module Module1
         'Start date and period of simulation (simulation years)
 
         Dim dose As Single
-        Dim [char] As String
+        Dim appl_text As String
         Dim index As Short
         Dim n As Integer
         Dim recover_type As String = ""
@@ -190,12 +190,12 @@ Module Module1
             End If
 
             If Left(line_in, 11) = "Application" Then
-                [char] = Right(line_in, Len(line_in) - 16)
+                appl_text = Right(line_in, Len(line_in) - 16)
                 ' A line without "g/ha" gives index 0 and Left throws, which Main reports as a log
                 ' reading error.
-                index = InStr([char], "g/ha")
+                index = InStr(appl_text, "g/ha")
 
-                dose = CSng(Left([char], index - 1))
+                dose = CSng(Left(appl_text, index - 1))
                 AMOUNT_cmpd = AMOUNT_cmpd + dose * 0.1
             End If
 
@@ -238,7 +238,7 @@ Module Module1
 
         Dim bin_year As Integer
         Dim datejul As String = ""
-        Dim f As Short
+        Dim prev_dayofyear As Short
         Dim jul_date As Integer
         Dim file_out As Short
         Dim file_bin As Short
@@ -265,9 +265,9 @@ Module Module1
         Dim colonpos As Integer
         Dim m2Toutput As String
         Dim nr_of_run As Short
-        Dim txt As Short
-        Dim txt1 As String
-        Dim txt3 As Object
+        Dim appl_dose As Short
+        Dim appl_month As String
+        Dim appl_day As Object
         Dim leap As Boolean
 
         file_out = FreeFile()     'write txt (*.inp for the year during simulation is required
@@ -315,41 +315,41 @@ Module Module1
 
         ' This skips one line between the count and the first application line.
         frm.List1.SelectedIndex = frm.List1.SelectedIndex + 1
-        f = 0
-        txt3 = 0
-        txt1 = 0
+        prev_dayofyear = 0
+        appl_day = 0
+        appl_month = 0
         For j = 1 To nr_of_run
             frm.List1.SelectedIndex = frm.List1.SelectedIndex + 1
             datejul = Trim(Right(frm.List1.Text, Len(frm.List1.Text) - 16))
             index = InStr(datejul, "g/ha")
             ' CShort rounds a fractional dose to a whole number.
-            txt = CShort(Trim(Left(datejul, index - 1)))
+            appl_dose = CShort(Trim(Left(datejul, index - 1)))
             drawday = InStr(frm.List1.Text, "day")
             dayofyear = CShort(Right(frm.List1.Text, Len(frm.List1.Text) - drawday - 2))
             ' A day of year below the previous one means the schedule has moved into the next
             ' year, e.g. day 120 then day 30.
-            If dayofyear < f Then
+            If dayofyear < prev_dayofyear Then
                 simjaar = CDbl(simjaar) + 1
             End If
-            f = dayofyear
+            prev_dayofyear = dayofyear
             For i = 1 To 12
                 If (metajaar = False) = True Then
                     ' The tables hold cumulative days before each month, e.g. day 45 is not above
                     ' 59, which gives 45-31 = "14-Feb". In the leap table, day 60 gives "29-Feb".
                     If dayofyear <= month(i) Then
-                        txt3 = dayofyear - month(i - 1)
-                        txt1 = month_str(i - 1)
+                        appl_day = dayofyear - month(i - 1)
+                        appl_month = month_str(i - 1)
                         Exit For
                     End If
                 Else
                     If dayofyear <= month_1(i) Then
-                        txt3 = dayofyear - month_1(i - 1)
-                        txt1 = month_str(i - 1)
+                        appl_day = dayofyear - month_1(i - 1)
+                        appl_month = month_str(i - 1)
                         Exit For
                     End If
                 End If
             Next
-            PrintLine(file_out, "#", TAB(5), j, TAB(25), txt3 & "-" & txt1 & "-" & simjaar, TAB(40), txt)
+            PrintLine(file_out, "#", TAB(5), j, TAB(25), appl_day & "-" & appl_month & "-" & simjaar, TAB(40), appl_dose)
         Next
         frm.List1.SelectedIndex = 0
         PrintLine(file_out, "*")
