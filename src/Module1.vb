@@ -8,7 +8,6 @@ Module Module1
     ''' the result.
     ''' </summary>
     Function Main(ByVal cmdArgs As String()) As Integer
-        Dim weeks As Boolean
         Dim copy_m2tfile As Boolean
         Dim frm As Form1
 
@@ -41,7 +40,6 @@ Module Module1
                 For i = 1 To cmdArgs.Length - 1
                     Select Case UCase(Left(cmdArgs(i), 2))
                         Case "/W"
-                            weeks = True
                             ' The text after "/W" must be an integer, e.g. "/W3" skips 3 years.
                             ' Otherwise CInt throws and the run is aborted.
                             YearsToSkip = CInt(Mid(cmdArgs(i), 3))
@@ -256,11 +254,9 @@ Module Module1
         Dim month_str As Object = New Object() {"Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec"}
         Dim nr_vars As Short
         Dim nrec As Integer
-        Dim seekpos As Integer
         Dim pest_flux_drain As Single
         Dim simjaar As String = "" ' stand alone year for reference (i.e. first calculated year of simulation)
         Dim tijd As Object
-        Dim x As String
         Dim singlevar() As Single
         Dim colonpos As Integer
         Dim m2Toutput As String
@@ -282,7 +278,7 @@ Module Module1
             If Left(frm.List1.Text, 8) = "Scenario" Then
                 ' Scenarios whose line contains "D3" use the leap-year month table.
                 leap = InStr(frm.List1.Text, "D3")
-                If (leap = False) = True Then
+                If leap = False Then
                     metajaar = False
                 Else
                     metajaar = True
@@ -333,7 +329,7 @@ Module Module1
             End If
             prev_dayofyear = dayofyear
             For i = 1 To 12
-                If (metajaar = False) = True Then
+                If metajaar = False Then
                     ' The tables hold cumulative days before each month, e.g. day 45 is not above
                     ' 59, which gives 45-31 = "14-Feb". In the leap table, day 60 gives "29-Feb".
                     If dayofyear <= month(i) Then
@@ -354,7 +350,6 @@ Module Module1
         frm.List1.SelectedIndex = 0
         PrintLine(file_out, "*")
         PrintLine(file_out, "*", TAB(2), "Time (YYYYMMDDHHMM)", TAB(25), "Drainage_mm/h", TAB(40), "Pest._flux_to_drains_mg/m2/h")
-        x = New String(" "c, 52)
         ReDim singlevar(2)
         file_bin = FreeFile()     'read binary file
         FileOpen(file_bin, binfile, OpenMode.Binary)
@@ -366,8 +361,7 @@ Module Module1
         nr_vars = CShort((len_in / 4) - 1) 'nr of integers (record lenght / 4) - 1 (time at end of time step)
         ReDim singlevar(nr_vars)
         ' This skips the header record. The reads below are sequential from here on.
-        seekpos = len_in + 1
-        Seek(file_bin, seekpos)
+        Seek(file_bin, len_in + 1)
         For i = 1 To nrec
             FileGet(file_bin, bin_year, -1L)
             datejul = ConvertJulianDate(bin_year, DateFormat:=1)
